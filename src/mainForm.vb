@@ -1021,6 +1021,7 @@ Public Class mainForm
                     btnAdiar.Text = "Fechar"
                     Exit Sub
                 End If
+                If ErroInicializacao Then Exit Sub
             Else
                 If ErroInicializacao Then
                     Exit Sub
