@@ -380,11 +380,12 @@ Public Class mainForm
 
     '/*** TERMINOU O DOWNLOAD DE UM ARQUIVO  ***/
     Sub DownloadComplete(ByVal cancelled As Boolean)
-
+        ProgressBar1.Value = IIf(cancelled, 0, ProgressBar1.Maximum)
     End Sub
 
     Sub DownloadError(ByVal erro As Boolean)
-
+        setaPic(crPic.picErro)
+        lblMensagem.Text = "Falha ao baixar o arquivo " & whereToSave & "!"
     End Sub
 
     '/*** ATUALIZA O PERCENTUAL DE DOWNLOAD DE UM ARQUIVO ***/
