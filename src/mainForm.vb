@@ -166,7 +166,7 @@ Public Class mainForm
             '/*** RENOMEIA OS ARQUIVOS DE VOLTA PARA OS NOMES ORIGINAIS ****/
             For Each File As String In Directory.GetFiles(pDirBin & "_\")
                 If File.EndsWith(".bak") Then
-                    Dim partesCaminho() As String = File.Split("\")
+                    Dim partesCaminho() As String = File.Split("\"c, "/"c)
                     My.Computer.FileSystem.RenameFile(File, partesCaminho(UBound(partesCaminho)).Replace(".bak", ""))
                 End If
             Next
@@ -183,7 +183,7 @@ Public Class mainForm
             '/*** RENOMEIA OS ARQUIVOS DE VOLTA PARA OS NOMES ORIGINAIS ****/
             For Each File As String In Directory.GetFiles(pDirHelp & "_\")
                 If File.EndsWith(".bak") Then
-                    Dim partesCaminho() As String = File.Split("\")
+                    Dim partesCaminho() As String = File.Split("\"c, "/"c)
                     My.Computer.FileSystem.RenameFile(File, partesCaminho(UBound(partesCaminho)).Replace(".bak", ""))
                 End If
             Next
@@ -200,7 +200,7 @@ Public Class mainForm
             '/*** RENOMEIA OS ARQUIVOS DE VOLTA PARA OS NOMES ORIGINAIS ****/
             For Each File As String In Directory.GetFiles(pDirRelats & "_\")
                 If File.EndsWith(".bak") Then
-                    Dim partesCaminho() As String = File.Split("\")
+                    Dim partesCaminho() As String = File.Split("\"c, "/"c)
                     My.Computer.FileSystem.RenameFile(File, partesCaminho(UBound(partesCaminho)).Replace(".bak", ""))
                 End If
             Next
@@ -217,7 +217,7 @@ Public Class mainForm
             '/*** RENOMEIA OS ARQUIVOS DE VOLTA PARA OS NOMES ORIGINAIS ****/
             For Each File As String In Directory.GetFiles(pDirBD & "_\")
                 If File.EndsWith(".bak") Then
-                    Dim partesCaminho() As String = File.Split("\")
+                    Dim partesCaminho() As String = File.Split("\"c, "/"c)
                     My.Computer.FileSystem.RenameFile(File, partesCaminho(UBound(partesCaminho)).Replace(".bak", ""))
                 End If
             Next
@@ -234,7 +234,7 @@ Public Class mainForm
             '/*** RENOMEIA OS ARQUIVOS DE VOLTA PARA OS NOMES ORIGINAIS ****/
             For Each File As String In Directory.GetFiles(pDirDocs & "_\")
                 If File.EndsWith(".bak") Then
-                    Dim partesCaminho() As String = File.Split("\")
+                    Dim partesCaminho() As String = File.Split("\"c, "/"c)
                     My.Computer.FileSystem.RenameFile(File, partesCaminho(UBound(partesCaminho)).Replace(".bak", ""))
                 End If
             Next
