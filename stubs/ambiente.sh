@@ -31,7 +31,7 @@ mkdir -p /etc/netns/$ns
 export HOSTS=/etc/netns/$ns/hosts
 echo "127.0.0.1 localhost www.google.com atualizacao.example" > $HOSTS
 
-truncate -s 64M "$trabalho/C.img"
+truncate -s 256M "$trabalho/C.img"
 mkfs.exfat "$trabalho/C.img" >/dev/null
 loop=$(losetup -f --show "$trabalho/C.img")
 mkdir -p /C
@@ -41,9 +41,10 @@ export SERVIDOR_FTP=$trabalho/servidor STUBS=$stubs
 bash "$stubs/amostra.sh"
 
 export MONO_IOMAP=all LANG=pt_BR.UTF-8 MONO_REGISTRY_PATH=$trabalho/registro
-chave=$(grep -o 'OpenSubKey("[^"]*' "$stubs/../src/mainForm.vb" | tail -1 | cut -d'"' -f2 | sed 's/\\\\/\//g' | tr A-Z a-z)
-mkdir -p "$MONO_REGISTRY_PATH/LocalMachine/$chave"
-cat > "$MONO_REGISTRY_PATH/LocalMachine/$chave/values.xml" <<'FIM'
+export CHAVE_SISTEMA=$(grep -o 'OpenSubKey("[^"]*' "$stubs/../src/mainForm.vb" | tail -1 | cut -d'"' -f2)
+chave=$MONO_REGISTRY_PATH/LocalMachine/$(printf '%s' "$CHAVE_SISTEMA" | sed 's/\\\\/\//g' | tr A-Z a-z)
+mkdir -p "$chave"
+cat > "$chave/values.xml" <<'FIM'
 <values>
 <value name="DirSistema" type="string">/C/Sistema\</value>
 <value name="DirComp" type="string">/C/Sistema\Comp\</value>
