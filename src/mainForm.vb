@@ -669,7 +669,7 @@ Public Class mainForm
                     total += currentReadLength 'increment total
                 End If
 
-                Dim percent As Short = total * 100 / fileLength 'calculate percentage
+                Dim percent As Short = If(fileLength > 0, total * 100 / fileLength, 0) 'calculate percentage
                 'report
                 Me.Invoke(changeSafeTexts, fileLength, total, percent, speed) 'update gui
 

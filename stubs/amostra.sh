@@ -1,8 +1,8 @@
 #!/bin/bash
 # Sample data: lays out anew the installed system at /C/Sistema and, in the
 # folder SERVIDOR_FTP names, a newer update in all five folders (BD with the .mdb
-# and its HumDBIni.RAR archive), a file that is only on the server and one that is
-# not newer.
+# and its HumDBIni.RAR archive), a file that is only on the server, one that is
+# not newer and an empty one.
 set -e
 antigo="2026-01-05 10:00"
 novo="2026-06-01 10:00"
@@ -14,6 +14,7 @@ for arquivo in Bin/Sistema.exe Help/Ajuda.chm Relats/Folha.rpt BD/HumDBIni77.mdb
 done
 echo "dll nova" > "$SERVIDOR_FTP/Bin/Novo.dll"
 echo "leia-me" | tee /C/Sistema/Docs/Leiame.txt > "$SERVIDOR_FTP/Docs/Leiame.txt"
+touch /C/Sistema/Docs/Vazio.txt "$SERVIDOR_FTP/Docs/Vazio.txt"
 cp "$(dirname "$0")/Rar.exe" /C/Sistema/Updater/Rar.exe
 (cd "$SERVIDOR_FTP" && bsdtar -a -cf BD/HumDBIni.RAR --format zip BD/HumDBIni77.mdb)
 find /C/Sistema -type f -exec touch -d "$antigo" {} +

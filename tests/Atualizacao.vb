@@ -44,6 +44,7 @@ Public Class Atualizacao
             Assert.Equal("versao 2 de " & arquivo, Le(arquivo))
             Assert.Equal("versao 1 de " & arquivo, Le(arquivo & ".bak"))
         Next
+        Assert.True(File.Exists(Sistema & "Docs/Vazio.txt.bak"))
         Assert.Equal("dll nova", Le("Bin/Novo.dll"))
         Assert.False(File.Exists(Sistema & "Docs/Leiame.txt.bak"))
         Assert.False(Directory.Exists(Sistema & "Temp"))
