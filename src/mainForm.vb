@@ -716,6 +716,7 @@ Public Class mainForm
                                        New DownloadCompleteSafe(AddressOf DownloadComplete)
             Me.Invoke(downloadCompleteSafe2, False)
         Catch ex As Exception
+            Return False
         End Try
 
         Return True

@@ -63,6 +63,20 @@ Public Class Atualizacao
     End Sub
 
     <Fact>
+    Sub DiscoCheioFazAAtualizacaoFalhar()
+        Using grande = File.Create(Servidor & "Bin/Grande.dat")
+            grande.SetLength(10 * 1024 * 1024)
+        End Using
+        Using enche = File.Create(Sistema & "Comp/Enche.dat")
+            enche.SetLength(New DriveInfo("/C").AvailableFreeSpace - 1024 * 1024)
+        End Using
+        Abre().Aguarda()
+        atualizador.Clica(Function(j) j.btnDownload)
+        Assert.Equal("Falha na atualização! Tente novamente mais tarde.", Programa.Responde(DialogResult.OK))
+        Assert.False(File.Exists(Sistema & "Bin/Grande.dat"))
+    End Sub
+
+    <Fact>
     Sub InstalacaoQueFalhaEDesfeita()
         File.WriteAllText(Servidor & "BD/HumDBIni.RAR", "arquivo corrompido")
         Abre().Aguarda()
