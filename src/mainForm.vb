@@ -340,6 +340,7 @@ Public Class mainForm
                 lblMensagem.Text = "Atualização cancelada pelo usuário!"
                 setaPic(crPic.picInfo)
             ElseIf lstArquivosFalha.Items.Count > 0 Then
+                fLimpaTemp()
                 setaPic(crPic.picErro)
                 lblMensagem.Text = "Falha na atualização! Tente novamente mais tarde."
                 lstPreview.Items.Clear()

@@ -59,7 +59,8 @@ Public Class Atualizacao
         Assert.Equal("Falha na atualização! Tente novamente mais tarde.", Programa.Responde(DialogResult.OK))
         Assert.Contains(atualizador.Mensagens, Function(m) m.StartsWith("Falha ao baixar o arquivo") AndAlso m.Contains("Novo.dll"))
         Assert.True(atualizador.Le(Function(j) j.picErro.Visible))
-        Assert.Equal("versao 2 de Docs/Manual.txt", Le("Temp/Docs/Manual.txt"))
+        Assert.True(Directory.Exists(Sistema & "Bin"))
+        Assert.False(Directory.Exists(Sistema & "Temp"))
     End Sub
 
     <Fact>
