@@ -580,7 +580,11 @@ Public Class mainForm
             responseStream.Close()
             response.Close()
         Catch ex As Exception
-
+            mCancela = True
+            lblMensagem.Text = "Falha ao verificar as atualizações! Tente novamente mais tarde."
+            setaPic(crPic.picErro)
+            btnDownload.Visible = False
+            btnAdiar.Text = "Fechar"
         End Try
     End Sub
 

@@ -35,6 +35,13 @@ Public Class Atualizacao
     End Sub
 
     <Fact>
+    Sub ServidorQueCaiDepoisDoLoadFazAVerificacaoFalhar()
+        Abre(Sub() Rede("www.google.com")).Aguarda()
+        Assert.Equal("Falha ao verificar as atualizações! Tente novamente mais tarde.|False|Fechar", Estado())
+        Assert.True(atualizador.Le(Function(j) j.picErro.Visible))
+    End Sub
+
+    <Fact>
     Sub AtualizarAgoraInstalaOsArquivosNovosEGuardaOsAntigos()
         Abre().Aguarda()
         atualizador.Clica(Function(j) j.btnDownload)

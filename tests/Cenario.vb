@@ -38,8 +38,8 @@ Public MustInherit Class Cenario
         Roda("pkill", If(parado, "-STOP", "-CONT") & " -f servidor_ftp.py")
     End Sub
 
-    Friend Function Abre() As Programa
-        atualizador = Programa.Abre()
+    Friend Function Abre(Optional aposCarregar As Action = Nothing) As Programa
+        atualizador = Programa.Abre(aposCarregar)
         Return atualizador
     End Function
 

@@ -11,19 +11,22 @@ Friend Class Programa
     Public ReadOnly Mostrada As New ManualResetEventSlim
     Public ReadOnly Mensagens As New List(Of String)
     Public Janela As mainForm
+    Public AposCarregar As Action
 
     Protected Overrides Sub OnCreateMainForm()
         MyBase.OnCreateMainForm()
         Janela = MainForm
         AddHandler Janela.lblMensagem.TextChanged, Sub() Mensagens.Add(Janela.lblMensagem.Text)
         AddHandler Janela.Shown, Sub() Mostrada.Set()
+        If AposCarregar IsNot Nothing Then AddHandler Janela.Load, Sub() AposCarregar()
     End Sub
 
-    Shared Function Abre() As Programa
+    ' aposCarregar runs right after mainForm_Load.
+    Shared Function Abre(Optional aposCarregar As Action = Nothing) As Programa
         Dim aberto As Programa = Nothing
         Dim criado As New ManualResetEventSlim
         Dim linha As New Thread(Sub()
-                                    aberto = New Programa
+                                    aberto = New Programa With {.AposCarregar = aposCarregar}
                                     criado.Set()
                                     aberto.Run(New String() {})
                                 End Sub)
