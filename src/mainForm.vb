@@ -610,7 +610,8 @@ Public Class mainForm
     End Function
 
     Private Function baixarArquivo(ByVal sArquivoFTP As String) As Boolean
-
+        Dim response As FtpWebResponse = Nothing
+        Dim fs As FileStream = Nothing
         Try
 
             '/**** EXECUTA O DOWNLOAD POR BACKGROUND ***/
@@ -620,7 +621,6 @@ Public Class mainForm
             whereToSave = strDirSistema
             Dim fileLength As Long = GetSizeFile(enderecoFtp)
             Dim request As FtpWebRequest
-            Dim response As FtpWebResponse
             Try
                 While System.IO.File.Exists(strDirSistema)
                     System.IO.File.Delete(strDirSistema)
@@ -648,7 +648,7 @@ Public Class mainForm
             Dim changeSafeTexts As ChangeTextsSafe = New ChangeTextsSafe(AddressOf ChangeTexts)
             Me.Invoke(changeSafeTexts, fileLength, 0, 0, 0)
 
-            Dim fs As FileStream = New FileStream(whereToSave, FileMode.Create)
+            fs = New FileStream(whereToSave, FileMode.Create)
             Dim total As Object = Nothing 'we've read nothing so far
             Dim sw As Stopwatch = New Stopwatch()
             Dim speed As Double = -1
@@ -721,6 +721,11 @@ Public Class mainForm
                                        New DownloadCompleteSafe(AddressOf DownloadComplete)
             Me.Invoke(downloadCompleteSafe2, False)
         Catch ex As Exception
+            Try
+                If Not IsNothing(fs) Then fs.Close()
+                If Not IsNothing(response) Then response.Close()
+            Catch
+            End Try
             Return False
         End Try
 

@@ -82,6 +82,7 @@ Public Class Atualizacao
         atualizador.Clica(Function(j) j.btnDownload)
         Assert.Equal("Falha na atualização! Tente novamente mais tarde.", Programa.Responde(DialogResult.OK))
         Assert.False(File.Exists(Sistema & "Bin/Grande.dat"))
+        Assert.False(Directory.Exists(Sistema & "Temp"))
     End Sub
 
     <Fact>
