@@ -134,7 +134,7 @@ Public Class mainForm
     End Function
     Function fReverteAtualizacao() As Boolean
 
-        Dim DirSistema_UL As String = DirSistema
+        Dim DirSistema_UL As String = DirSistema & IIf(DirSistema.EndsWith("\"), "", "\")
         Dim pCaminhoArquivo As String = ""
         Dim pDirBin As String = ""
         Dim pDirHelp As String = ""

@@ -1,4 +1,5 @@
 Imports System.IO
+Imports Microsoft.Win32
 
 ' Jobs 3 to 8, started with an argument (a test host always has some): the check
 ' for updates, the update, its failures, cancel, details and close.
@@ -85,18 +86,27 @@ Public Class Atualizacao
         Assert.False(Directory.Exists(Sistema & "Temp"))
     End Sub
 
-    <Fact>
-    Sub InstalacaoQueFalhaEDesfeita()
-        File.WriteAllText(Servidor & "BD/HumDBIni.RAR", "arquivo corrompido")
-        Abre().Aguarda()
-        atualizador.Clica(Function(j) j.btnDownload)
-        Assert.Equal("Falha ao atualizar o sistema! Desfazendo alterações...", Programa.Responde(DialogResult.OK))
-        Assert.True(atualizador.Le(Function(j) j.picErro.Visible))
-        For Each arquivo In {"Bin/Sistema.exe", "Help/Ajuda.chm", "Relats/Folha.rpt", "BD/HumDBIni77.mdb"}
-            Assert.Equal("versao 1 de " & arquivo, Le(arquivo))
-            Assert.False(File.Exists(Sistema & arquivo & ".bak"))
-        Next
-        Assert.False(Directory.Exists(Sistema & "Temp"))
+    ' DirSistema as an installer writes it, and without the last backslash.
+    <Theory>
+    <InlineData("/C/Sistema\")>
+    <InlineData("/C/Sistema")>
+    Sub InstalacaoQueFalhaEDesfeita(dirSistema As String)
+        Dim chave = Registry.LocalMachine.OpenSubKey(Environment.GetEnvironmentVariable("CHAVE_SISTEMA"), True)
+        chave.SetValue("DirSistema", dirSistema)
+        Try
+            File.WriteAllText(Servidor & "BD/HumDBIni.RAR", "arquivo corrompido")
+            Abre().Aguarda()
+            atualizador.Clica(Function(j) j.btnDownload)
+            Assert.Equal("Falha ao atualizar o sistema! Desfazendo alterações...", Programa.Responde(DialogResult.OK))
+            Assert.True(atualizador.Le(Function(j) j.picErro.Visible))
+            For Each arquivo In {"Bin/Sistema.exe", "Help/Ajuda.chm", "Relats/Folha.rpt", "BD/HumDBIni77.mdb"}
+                Assert.Equal("versao 1 de " & arquivo, Le(arquivo))
+                Assert.False(File.Exists(Sistema & arquivo & ".bak"))
+            Next
+            Assert.False(Directory.Exists(Sistema & "Temp"))
+        Finally
+            chave.SetValue("DirSistema", "/C/Sistema\")
+        End Try
     End Sub
 
     <Fact>
