@@ -332,7 +332,7 @@ Public Class mainForm
         Try
             If cancelled Then
                 mCancela = True
-                If Not fReverteAtualizacao() Then
+                If Not fLimpaTemp() Then
                     setaPic(crPic.picErro)
                     lblMensagem.Text = "Falha na atualização! Tente novamente mais tarde."
                     MessageBox.Show("Não foi possível reverter a atualização! Tente novamente mais tarde.", "Aviso", MessageBoxButtons.OK, MessageBoxIcon.Error)

@@ -114,6 +114,7 @@ Public Class Atualizacao
         Using grande = File.Create(Servidor & "Bin/Grande.dat")
             grande.SetLength(50 * 1024 * 1024)
         End Using
+        File.WriteAllText(Sistema & "Bin/Sistema.exe.bak", "versao 0 de Bin/Sistema.exe")
         Abre().Aguarda()
         atualizador.Clica(Function(j) j.btnDownload)
         Programa.Espera(Function() atualizador.Le(Function(j) j.Label3.Text.EndsWith(" 51200 KB") AndAlso j.ProgressBar1.Value > 0))
