@@ -344,7 +344,7 @@ Public Class mainForm
                 setaPic(crPic.picErro)
                 lblMensagem.Text = "Falha na atualização! Tente novamente mais tarde."
                 lstPreview.Items.Clear()
-                lstPreview = lstArquivosFalha
+                lstPreview.Items.AddRange(lstArquivosFalha.Items)
                 MessageBox.Show("Falha na atualização! Tente novamente mais tarde.", "Aviso", MessageBoxButtons.OK, MessageBoxIcon.Information)
             Else
                 If mCancela Then
