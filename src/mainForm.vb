@@ -430,6 +430,11 @@ Public Class mainForm
                 verificaSistema = fSistemaEmUso()
             End If
         Loop
+        If mCancela Then
+            lblMensagem.Text = "Atualização cancelada pelo usuário!"
+            AtualizacaoTerminada(False)
+            Exit Sub
+        End If
         If Not System.IO.Directory.Exists(DirSistemaTemp) Then System.IO.Directory.CreateDirectory(DirSistemaTemp)
         If Not System.IO.Directory.Exists(DirSistemaTemp & "Bin") Then System.IO.Directory.CreateDirectory(DirSistemaTemp & "Bin")
         If Not System.IO.Directory.Exists(DirSistemaTemp & "Help") Then System.IO.Directory.CreateDirectory(DirSistemaTemp & "Help")
