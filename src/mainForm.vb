@@ -77,7 +77,7 @@ Public Class mainForm
 #Region "Rotinas Locais"
     Function fAtualizaSistema() As Boolean
         Dim strDirSistema As String = ""
-        Dim pArquvivo As String = ""
+        Dim pArquivo As String = ""
         Dim arqColl As New Collection
         Try
             lblMensagem.Text = "Atualizando o sistema..."
@@ -91,14 +91,14 @@ Public Class mainForm
 
             For Each dirAtual As String In arqColl
                 For Each File As String In Directory.GetFiles(dirAtual)
-                    pArquvivo = File.Replace("Temp\", "")
-                    pArquvivo = pArquvivo.Replace("Bin\", "Bin_\")
-                    pArquvivo = pArquvivo.Replace("Help\", "Help_\")
-                    pArquvivo = pArquvivo.Replace("Relats\", "Relats_\")
-                    pArquvivo = pArquvivo.Replace("BD\", "BD_\")
-                    pArquvivo = pArquvivo.Replace("Docs\", "Docs_\")
-                    If pArquvivo.IndexOf("\BD_\") > -1 Then
-                        Dim pArquivoBD As String = pArquvivo.ToUpper.Replace("HUMDBINI.RAR", "HumDBIni77.mdb") & ""
+                    pArquivo = File.Replace("Temp\", "")
+                    pArquivo = pArquivo.Replace("Bin\", "Bin_\")
+                    pArquivo = pArquivo.Replace("Help\", "Help_\")
+                    pArquivo = pArquivo.Replace("Relats\", "Relats_\")
+                    pArquivo = pArquivo.Replace("BD\", "BD_\")
+                    pArquivo = pArquivo.Replace("Docs\", "Docs_\")
+                    If pArquivo.IndexOf("\BD_\") > -1 Then
+                        Dim pArquivoBD As String = pArquivo.ToUpper.Replace("HUMDBINI.RAR", "HumDBIni77.mdb") & ""
                         If File.ToUpper.EndsWith(".RAR") AndAlso System.IO.File.Exists((File.ToUpper.Replace("HUMDBINI.RAR", "") & "\Rar.exe").Replace("\\", "\")) Then
                             Dim p As Process
                             Application.DoEvents()
@@ -118,10 +118,10 @@ Public Class mainForm
                             End If
                         End If
                     Else
-                        If System.IO.File.Exists(pArquvivo) Then
-                            System.IO.File.Replace(File, pArquvivo, pArquvivo & ".bak")
+                        If System.IO.File.Exists(pArquivo) Then
+                            System.IO.File.Replace(File, pArquivo, pArquivo & ".bak")
                         Else
-                            System.IO.File.Move(File, pArquvivo)
+                            System.IO.File.Move(File, pArquivo)
                         End If
                     End If
                 Next
@@ -745,7 +745,7 @@ Public Class mainForm
                     ByVal e As System.ComponentModel.DoWorkEventArgs) _
                     Handles BackgroundWorker1.DoWork
 
-        For Each sArquvinoAtualizar As String In lstArquivosDownload.Items
+        For Each sArquivoAtualizar As String In lstArquivosDownload.Items
 
             'If BackgroundWorker cancelled
             If Me.BackgroundWorker1.CancellationPending Then
@@ -760,12 +760,12 @@ Public Class mainForm
 
             Dim safeFileComplete As FileCompleteSafe =
                                  New FileCompleteSafe(AddressOf FileComplete)
-            Me.Invoke(safeFileComplete, sArquvinoAtualizar)
+            Me.Invoke(safeFileComplete, sArquivoAtualizar)
 
             Dim safeIncrementaPercent As IncrementaPercentSafe = New IncrementaPercentSafe(AddressOf IncrementaPercentGeral)
             Me.Invoke(safeIncrementaPercent)
-            If Not baixarArquivo(sArquvinoAtualizar) Then
-                lstArquivosFalha.Items.Add(sArquvinoAtualizar)
+            If Not baixarArquivo(sArquivoAtualizar) Then
+                lstArquivosFalha.Items.Add(sArquivoAtualizar)
             End If
 
         Next
