@@ -90,8 +90,8 @@ Public Class mainForm
             arqColl.Add(strDirSistema & "Docs\")
 
             For Each dirAtual As String In arqColl
-                For Each File As String In Directory.GetFiles(dirAtual)
-                    pArquivo = File.Replace("Temp\", "")
+                For Each arquivo As String In Directory.GetFiles(dirAtual)
+                    pArquivo = arquivo.Replace("Temp\", "")
                     pArquivo = pArquivo.Replace("Bin\", "Bin_\")
                     pArquivo = pArquivo.Replace("Help\", "Help_\")
                     pArquivo = pArquivo.Replace("Relats\", "Relats_\")
@@ -99,29 +99,29 @@ Public Class mainForm
                     pArquivo = pArquivo.Replace("Docs\", "Docs_\")
                     If pArquivo.IndexOf("\BD_\") > -1 Then
                         Dim pArquivoBD As String = pArquivo.ToUpper.Replace("HUMDBINI.RAR", "HumDBIni77.mdb") & ""
-                        If File.ToUpper.EndsWith(".RAR") AndAlso System.IO.File.Exists((File.ToUpper.Replace("HUMDBINI.RAR", "") & "\Rar.exe").Replace("\\", "\")) Then
+                        If arquivo.ToUpper.EndsWith(".RAR") AndAlso System.IO.File.Exists((arquivo.ToUpper.Replace("HUMDBINI.RAR", "") & "\Rar.exe").Replace("\\", "\")) Then
                             Dim p As Process
                             Application.DoEvents()
-                            p = UnRar(File.ToUpper.Replace("HUMDBINI.RAR", "").Replace("\BD", ""), File)
+                            p = UnRar(arquivo.ToUpper.Replace("HUMDBINI.RAR", "").Replace("\BD", ""), arquivo)
                             Application.DoEvents()
                             Do While p.HasExited = False
                                 Dim P2 As Process
                                 P2 = Process.GetProcessById(p.Id)
                                 Application.DoEvents()
                             Loop
-                            If System.IO.File.Exists(File.Replace("HumDBIni.rar", "HumDBIni77.mdb")) Then
+                            If System.IO.File.Exists(arquivo.Replace("HumDBIni.rar", "HumDBIni77.mdb")) Then
                                 If System.IO.File.Exists(pArquivoBD) Then
-                                    System.IO.File.Replace(File.ToUpper.Replace("HUMDBINI.RAR", "HumDBIni77.mdb"), pArquivoBD, pArquivoBD & ".bak")
+                                    System.IO.File.Replace(arquivo.ToUpper.Replace("HUMDBINI.RAR", "HumDBIni77.mdb"), pArquivoBD, pArquivoBD & ".bak")
                                 Else
-                                    System.IO.File.Move(File.ToUpper.Replace("HUMDBINI.RAR", "HumDBIni77.mdb"), pArquivoBD)
+                                    System.IO.File.Move(arquivo.ToUpper.Replace("HUMDBINI.RAR", "HumDBIni77.mdb"), pArquivoBD)
                                 End If
                             End If
                         End If
                     Else
                         If System.IO.File.Exists(pArquivo) Then
-                            System.IO.File.Replace(File, pArquivo, pArquivo & ".bak")
+                            System.IO.File.Replace(arquivo, pArquivo, pArquivo & ".bak")
                         Else
-                            System.IO.File.Move(File, pArquivo)
+                            System.IO.File.Move(arquivo, pArquivo)
                         End If
                     End If
                 Next
@@ -155,87 +155,87 @@ Public Class mainForm
             strDirSistema = DirSistemaTemp & IIf(DirSistemaTemp.EndsWith("\"), "", "\")
 
             '/*** APAGA O BACKUP DOS ARQUIVOS ***/
-            For Each File As String In Directory.GetFiles(pDirBin & "_\")
-                If File.EndsWith(".bak") Then
-                    System.IO.File.Delete(File.Replace(".bak", ""))
-                    While System.IO.File.Exists(File.Replace(".bak", ""))
-                        lblMensagem.Text = "Revertendo o arquivo " & File.Replace(".bak", "") & "..."
+            For Each arquivo As String In Directory.GetFiles(pDirBin & "_\")
+                If arquivo.EndsWith(".bak") Then
+                    System.IO.File.Delete(arquivo.Replace(".bak", ""))
+                    While System.IO.File.Exists(arquivo.Replace(".bak", ""))
+                        lblMensagem.Text = "Revertendo o arquivo " & arquivo.Replace(".bak", "") & "..."
                     End While
                 End If
             Next
             '/*** RENOMEIA OS ARQUIVOS DE VOLTA PARA OS NOMES ORIGINAIS ****/
-            For Each File As String In Directory.GetFiles(pDirBin & "_\")
-                If File.EndsWith(".bak") Then
-                    Dim partesCaminho() As String = File.Split("\"c, "/"c)
-                    My.Computer.FileSystem.RenameFile(File, partesCaminho(UBound(partesCaminho)).Replace(".bak", ""))
+            For Each arquivo As String In Directory.GetFiles(pDirBin & "_\")
+                If arquivo.EndsWith(".bak") Then
+                    Dim partesCaminho() As String = arquivo.Split("\"c, "/"c)
+                    My.Computer.FileSystem.RenameFile(arquivo, partesCaminho(UBound(partesCaminho)).Replace(".bak", ""))
                 End If
             Next
 
             '/*** APAGA O BACKUP DOS ARQUIVOS ***/
-            For Each File As String In Directory.GetFiles(pDirHelp & "_\")
-                If File.EndsWith(".bak") Then
-                    System.IO.File.Delete(File.Replace(".bak", ""))
-                    While System.IO.File.Exists(File.Replace(".bak", ""))
-                        lblMensagem.Text = "Revertendo o arquivo " & File.Replace(".bak", "") & "..."
+            For Each arquivo As String In Directory.GetFiles(pDirHelp & "_\")
+                If arquivo.EndsWith(".bak") Then
+                    System.IO.File.Delete(arquivo.Replace(".bak", ""))
+                    While System.IO.File.Exists(arquivo.Replace(".bak", ""))
+                        lblMensagem.Text = "Revertendo o arquivo " & arquivo.Replace(".bak", "") & "..."
                     End While
                 End If
             Next
             '/*** RENOMEIA OS ARQUIVOS DE VOLTA PARA OS NOMES ORIGINAIS ****/
-            For Each File As String In Directory.GetFiles(pDirHelp & "_\")
-                If File.EndsWith(".bak") Then
-                    Dim partesCaminho() As String = File.Split("\"c, "/"c)
-                    My.Computer.FileSystem.RenameFile(File, partesCaminho(UBound(partesCaminho)).Replace(".bak", ""))
+            For Each arquivo As String In Directory.GetFiles(pDirHelp & "_\")
+                If arquivo.EndsWith(".bak") Then
+                    Dim partesCaminho() As String = arquivo.Split("\"c, "/"c)
+                    My.Computer.FileSystem.RenameFile(arquivo, partesCaminho(UBound(partesCaminho)).Replace(".bak", ""))
                 End If
             Next
 
             '/*** APAGA O BACKUP DOS ARQUIVOS ***/
-            For Each File As String In Directory.GetFiles(pDirRelats & "_\")
-                If File.EndsWith(".bak") Then
-                    System.IO.File.Delete(File.Replace(".bak", ""))
-                    While System.IO.File.Exists(File.Replace(".bak", ""))
-                        lblMensagem.Text = "Revertendo o arquivo " & File.Replace(".bak", "") & "..."
+            For Each arquivo As String In Directory.GetFiles(pDirRelats & "_\")
+                If arquivo.EndsWith(".bak") Then
+                    System.IO.File.Delete(arquivo.Replace(".bak", ""))
+                    While System.IO.File.Exists(arquivo.Replace(".bak", ""))
+                        lblMensagem.Text = "Revertendo o arquivo " & arquivo.Replace(".bak", "") & "..."
                     End While
                 End If
             Next
             '/*** RENOMEIA OS ARQUIVOS DE VOLTA PARA OS NOMES ORIGINAIS ****/
-            For Each File As String In Directory.GetFiles(pDirRelats & "_\")
-                If File.EndsWith(".bak") Then
-                    Dim partesCaminho() As String = File.Split("\"c, "/"c)
-                    My.Computer.FileSystem.RenameFile(File, partesCaminho(UBound(partesCaminho)).Replace(".bak", ""))
+            For Each arquivo As String In Directory.GetFiles(pDirRelats & "_\")
+                If arquivo.EndsWith(".bak") Then
+                    Dim partesCaminho() As String = arquivo.Split("\"c, "/"c)
+                    My.Computer.FileSystem.RenameFile(arquivo, partesCaminho(UBound(partesCaminho)).Replace(".bak", ""))
                 End If
             Next
 
             '/*** APAGA O BACKUP DOS ARQUIVOS ***/
-            For Each File As String In Directory.GetFiles(pDirBD & "_\")
-                If File.EndsWith(".bak") Then
-                    System.IO.File.Delete(File.Replace(".bak", ""))
-                    While System.IO.File.Exists(File.Replace(".bak", ""))
-                        lblMensagem.Text = "Revertendo o arquivo " & File.Replace(".bak", "") & "..."
+            For Each arquivo As String In Directory.GetFiles(pDirBD & "_\")
+                If arquivo.EndsWith(".bak") Then
+                    System.IO.File.Delete(arquivo.Replace(".bak", ""))
+                    While System.IO.File.Exists(arquivo.Replace(".bak", ""))
+                        lblMensagem.Text = "Revertendo o arquivo " & arquivo.Replace(".bak", "") & "..."
                     End While
                 End If
             Next
             '/*** RENOMEIA OS ARQUIVOS DE VOLTA PARA OS NOMES ORIGINAIS ****/
-            For Each File As String In Directory.GetFiles(pDirBD & "_\")
-                If File.EndsWith(".bak") Then
-                    Dim partesCaminho() As String = File.Split("\"c, "/"c)
-                    My.Computer.FileSystem.RenameFile(File, partesCaminho(UBound(partesCaminho)).Replace(".bak", ""))
+            For Each arquivo As String In Directory.GetFiles(pDirBD & "_\")
+                If arquivo.EndsWith(".bak") Then
+                    Dim partesCaminho() As String = arquivo.Split("\"c, "/"c)
+                    My.Computer.FileSystem.RenameFile(arquivo, partesCaminho(UBound(partesCaminho)).Replace(".bak", ""))
                 End If
             Next
 
             '/*** APAGA O BACKUP DOS ARQUIVOS ***/
-            For Each File As String In Directory.GetFiles(pDirDocs & "_\")
-                If File.EndsWith(".bak") Then
-                    System.IO.File.Delete(File.Replace(".bak", ""))
-                    While System.IO.File.Exists(File.Replace(".bak", ""))
-                        lblMensagem.Text = "Revertendo o arquivo " & File.Replace(".bak", "") & "..."
+            For Each arquivo As String In Directory.GetFiles(pDirDocs & "_\")
+                If arquivo.EndsWith(".bak") Then
+                    System.IO.File.Delete(arquivo.Replace(".bak", ""))
+                    While System.IO.File.Exists(arquivo.Replace(".bak", ""))
+                        lblMensagem.Text = "Revertendo o arquivo " & arquivo.Replace(".bak", "") & "..."
                     End While
                 End If
             Next
             '/*** RENOMEIA OS ARQUIVOS DE VOLTA PARA OS NOMES ORIGINAIS ****/
-            For Each File As String In Directory.GetFiles(pDirDocs & "_\")
-                If File.EndsWith(".bak") Then
-                    Dim partesCaminho() As String = File.Split("\"c, "/"c)
-                    My.Computer.FileSystem.RenameFile(File, partesCaminho(UBound(partesCaminho)).Replace(".bak", ""))
+            For Each arquivo As String In Directory.GetFiles(pDirDocs & "_\")
+                If arquivo.EndsWith(".bak") Then
+                    Dim partesCaminho() As String = arquivo.Split("\"c, "/"c)
+                    My.Computer.FileSystem.RenameFile(arquivo, partesCaminho(UBound(partesCaminho)).Replace(".bak", ""))
                 End If
             Next
 
