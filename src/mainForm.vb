@@ -134,8 +134,7 @@ Public Class mainForm
     End Function
     Function fReverteAtualizacao() As Boolean
 
-        Dim DirSistema_UL As String = DirSistema & IIf(DirSistema.EndsWith("\"), "", "\")
-        Dim pCaminhoArquivo As String = ""
+        Dim pDirSistema As String = DirSistema & IIf(DirSistema.EndsWith("\"), "", "\")
         Dim pDirBin As String = ""
         Dim pDirHelp As String = ""
         Dim pDirRelats As String = ""
@@ -145,14 +144,11 @@ Public Class mainForm
         Try
             lblMensagem.Text = "Cancelando atualização..."
 
-            pDirBin = DirSistema_UL & "Bin"
-            pDirHelp = DirSistema_UL & "Help"
-            pDirRelats = DirSistema_UL & "Relats"
-            pDirBD = DirSistema_UL & "BD"
-            pDirDocs = DirSistema_UL & "Docs"
-
-            Dim strDirSistema As String = ""
-            strDirSistema = DirSistemaTemp & IIf(DirSistemaTemp.EndsWith("\"), "", "\")
+            pDirBin = pDirSistema & "Bin"
+            pDirHelp = pDirSistema & "Help"
+            pDirRelats = pDirSistema & "Relats"
+            pDirBD = pDirSistema & "BD"
+            pDirDocs = pDirSistema & "Docs"
 
             '/*** APAGA O BACKUP DOS ARQUIVOS ***/
             For Each arquivo As String In Directory.GetFiles(pDirBin & "_\")
