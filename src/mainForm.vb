@@ -871,8 +871,8 @@ Public Class mainForm
 
             '/*** TESTA INICIALIZACAO DA APLICACAO E DIRETORIOS INICIAIS ***/
             Dim pReg As Microsoft.Win32.RegistryKey
-            pReg = Microsoft.Win32.Registry.LocalMachine.OpenSubKey("SOFTWARE\\WOW6432Node\\Humanus\\8.0\\Aplicativo", False)
-            If IsNothing(pReg) Then pReg = Microsoft.Win32.Registry.LocalMachine.OpenSubKey("SOFTWARE\\Humanus\\8.0\\Aplicativo", False)
+            pReg = Microsoft.Win32.Registry.LocalMachine.OpenSubKey("SOFTWARE\WOW6432Node\Humanus\8.0\Aplicativo", False)
+            If IsNothing(pReg) Then pReg = Microsoft.Win32.Registry.LocalMachine.OpenSubKey("SOFTWARE\Humanus\8.0\Aplicativo", False)
             If Not IsNothing(pReg) Then
                 DirSistema = pReg.GetValue("DirSistema")
                 DirComp = pReg.GetValue("DirComp")

@@ -42,7 +42,7 @@ bash "$stubs/amostra.sh"
 
 export MONO_IOMAP=all LANG=pt_BR.UTF-8 MONO_REGISTRY_PATH=$trabalho/registro
 export CHAVE_SISTEMA=$(grep -o 'OpenSubKey("[^"]*' "$stubs/../src/mainForm.vb" | tail -1 | cut -d'"' -f2)
-chave=$MONO_REGISTRY_PATH/LocalMachine/$(printf '%s' "$CHAVE_SISTEMA" | sed 's/\\\\/\//g' | tr A-Z a-z)
+chave=$MONO_REGISTRY_PATH/LocalMachine/$(printf '%s' "$CHAVE_SISTEMA" | sed 's/\\/\//g' | tr A-Z a-z)
 mkdir -p "$chave"
 cat > "$chave/values.xml" <<'FIM'
 <values>
