@@ -51,7 +51,6 @@ Public Class mainForm
         End Try
     End Function
     Public Shared Function VerificaConexao_Ftp() As Boolean
-        VerificaConexao_Ftp = False
         Dim request As FtpWebRequest = WebRequest.Create(host & remoteBIN)
         Dim response As FtpWebResponse = Nothing
         Try
@@ -246,7 +245,6 @@ Public Class mainForm
     End Function
 
     Function fSistemaEmUso() As String
-        fSistemaEmUso = ""
         Dim pDirSistema As String = DirSistema
         Try
             If DirSistema.EndsWith("\") Then pDirSistema = DirSistema.Substring(0, DirSistema.Length - 1)
@@ -456,7 +454,6 @@ Public Class mainForm
     End Sub
 
     Private Function GetSizeFile(ByVal Uri As String) As Long
-        GetSizeFile = 0
         Dim request As FtpWebRequest = WebRequest.Create(Uri)
         Dim response As FtpWebResponse = Nothing
         Try
@@ -477,7 +474,6 @@ Public Class mainForm
     End Function
 
     Private Function fGetNroArquivosFTP(ByVal pDiretorio As String) As Long
-        fGetNroArquivosFTP = 0
         Dim request As FtpWebRequest
         Dim response As FtpWebResponse = Nothing,
           reader As StreamReader = Nothing, responseStream As Stream = Nothing
@@ -496,8 +492,7 @@ Public Class mainForm
             responseStream = response.GetResponseStream()
             reader = New StreamReader(responseStream)
 
-            fGetNroArquivosFTP = UBound(reader.ReadToEnd().Split(Environment.NewLine)) + 1
-            Return fGetNroArquivosFTP
+            Return UBound(reader.ReadToEnd().Split(Environment.NewLine)) + 1
         Catch ex As Exception
             Return 0
         Finally
