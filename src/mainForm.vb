@@ -477,11 +477,11 @@ Public Class mainForm
         Dim request As FtpWebRequest
         Dim response As FtpWebResponse = Nothing,
           reader As StreamReader = Nothing, responseStream As Stream = Nothing
-        Dim nroCaminho As String = host & pDiretorio
+        Dim enderecoFtp As String = host & pDiretorio
 
         Try
             System.Windows.Forms.Application.DoEvents()
-            request = DirectCast(WebRequest.Create(nroCaminho), FtpWebRequest)
+            request = DirectCast(WebRequest.Create(enderecoFtp), FtpWebRequest)
             request.Credentials = New NetworkCredential(user, pwd)
             request.UsePassive = True
             request.KeepAlive = True
@@ -506,11 +506,11 @@ Public Class mainForm
         Dim request As FtpWebRequest
         Dim response As FtpWebResponse,
           reader As StreamReader, responseStream As Stream
-        Dim nroCaminho As String = host & pDiretorio
+        Dim enderecoFtp As String = host & pDiretorio
 
         Try
             System.Windows.Forms.Application.DoEvents()
-            request = DirectCast(WebRequest.Create(nroCaminho), FtpWebRequest)
+            request = DirectCast(WebRequest.Create(enderecoFtp), FtpWebRequest)
             request.Credentials = New NetworkCredential(user, pwd)
             request.UsePassive = True
             request.KeepAlive = True
@@ -521,7 +521,7 @@ Public Class mainForm
             responseStream = response.GetResponseStream()
             reader = New StreamReader(responseStream)
             Dim linha As String = ""
-            Dim nroArquivo As Double = 0
+            Dim percentual As Double = 0
             ProgressBarGeral.Maximum = fGetNroArquivosFTP(pDiretorio)
             ProgressBarGeral.Value = 0
             ProgressBarGeral.Step = 1
@@ -531,17 +531,17 @@ Public Class mainForm
                 Application.DoEvents()
                 ProgressBarGeral.PerformStep()
                 lblProcessado.Text = "Verificando " & ProgressBarGeral.Value
-                nroArquivo = ProgressBarGeral.Value * 100 / ProgressBarGeral.Maximum
-                lblTotal.Text = " de " & ProgressBarGeral.Maximum & " arquivos. (" & String.Format("{0:0.00}", nroArquivo) & "%)"
+                percentual = ProgressBarGeral.Value * 100 / ProgressBarGeral.Maximum
+                lblTotal.Text = " de " & ProgressBarGeral.Maximum & " arquivos. (" & String.Format("{0:0.00}", percentual) & "%)"
                 Application.DoEvents()
                 If pDiretorio.IndexOf(remoteBD) > -1 Then
                     If linha.ToUpper.EndsWith(".MDB") Then
                         Dim sArquivoFTP As String = ""
                         Dim dataArquivoFTP As Date = Nothing, DataHoraArquivoFTP As String = ""
-                        Dim arr1() As String = linha.Split(" ")
-                        Dim arr2() As String = arr1(0).Split("-")
-                        DataHoraArquivoFTP = arr2(1) & "/" & arr2(0) & "/" & arr2(2)
-                        DataHoraArquivoFTP = DataHoraArquivoFTP & " " & arr1(2)
+                        Dim partesLinha() As String = linha.Split(" ")
+                        Dim partesData() As String = partesLinha(0).Split("-")
+                        DataHoraArquivoFTP = partesData(1) & "/" & partesData(0) & "/" & partesData(2)
+                        DataHoraArquivoFTP = DataHoraArquivoFTP & " " & partesLinha(2)
                         DataHoraArquivoFTP = String.Format("{0:dd/MM/yyyy HH:mm}", CDate(DataHoraArquivoFTP))
                         dataArquivoFTP = CDate(DataHoraArquivoFTP)
                         sArquivoFTP = pDiretorio.Split("/")(2) & "/" & linha.Substring(39, linha.Length - 39).Trim
@@ -556,10 +556,10 @@ Public Class mainForm
                     If linha.IndexOf(".cnx") < 0 And linha.IndexOf("Resumo.txt") < 0 And linha.IndexOf(".zip") < 0 And linha.IndexOf(".rar") < 0 And linha.IndexOf(".jpg") < 0 Then
                         Dim sArquivoFTP As String = ""
                         Dim dataArquivoFTP As Date = Nothing, DataHoraArquivoFTP As String = ""
-                        Dim arr1() As String = linha.Split(" ")
-                        Dim arr2() As String = arr1(0).Split("-")
-                        DataHoraArquivoFTP = arr2(1) & "/" & arr2(0) & "/" & arr2(2)
-                        DataHoraArquivoFTP = DataHoraArquivoFTP & " " & arr1(2)
+                        Dim partesLinha() As String = linha.Split(" ")
+                        Dim partesData() As String = partesLinha(0).Split("-")
+                        DataHoraArquivoFTP = partesData(1) & "/" & partesData(0) & "/" & partesData(2)
+                        DataHoraArquivoFTP = DataHoraArquivoFTP & " " & partesLinha(2)
                         DataHoraArquivoFTP = String.Format("{0:dd/MM/yyyy HH:mm}", CDate(DataHoraArquivoFTP))
                         dataArquivoFTP = CDate(DataHoraArquivoFTP)
                         sArquivoFTP = pDiretorio.Split("/")(2) & "/" & linha.Substring(39, linha.Length - 39).Trim
