@@ -97,7 +97,7 @@ Public Class mainForm
                     pArquivo = pArquivo.Replace("BD\", "BD_\")
                     pArquivo = pArquivo.Replace("Docs\", "Docs_\")
                     If pArquivo.IndexOf("\BD_\") > -1 Then
-                        Dim pArquivoBD As String = pArquivo.ToUpper.Replace("HUMDBINI.RAR", "HumDBIni77.mdb") & ""
+                        Dim pArquivoBD As String = pArquivo.ToUpper.Replace("HUMDBINI.RAR", "HumDBIni77.mdb")
                         If arquivo.ToUpper.EndsWith(".RAR") AndAlso System.IO.File.Exists((arquivo.ToUpper.Replace("HUMDBINI.RAR", "") & "\Rar.exe").Replace("\\", "\")) Then
                             Dim p As Process
                             Application.DoEvents()
@@ -437,7 +437,7 @@ Public Class mainForm
         If Not System.IO.Directory.Exists(DirSistemaTemp & "Docs") Then System.IO.Directory.CreateDirectory(DirSistemaTemp & "Docs")
 
         Dim mArqUnrar As String = ""
-        mArqUnrar = (DirSistemaTemp.Replace("\Temp", "") & "\Updater\Rar.exe").Replace("\\", "\") & ""
+        mArqUnrar = (DirSistemaTemp.Replace("\Temp", "") & "\Updater\Rar.exe").Replace("\\", "\")
         If System.IO.File.Exists(mArqUnrar) Then System.IO.File.Copy(mArqUnrar, DirSistemaTemp & "BD\Rar.exe", True)
 
         btnCancel.Visible = True
@@ -547,7 +547,7 @@ Public Class mainForm
                         sArquivoFTP = pDiretorio.Split("/")(2) & "/" & linha.Substring(39, linha.Length - 39).Trim
                         sArquivoFTP = pDiretorio & sArquivoFTP
                         sArquivoFTP = sArquivoFTP.Replace("//", "/")
-                        Dim novoArquivoFTP As String = sArquivoFTP.Replace("HumDBIni77.mdb", "HumDBIni.RAR") & ""
+                        Dim novoArquivoFTP As String = sArquivoFTP.Replace("HumDBIni77.mdb", "HumDBIni.RAR")
                         If fArquivoSistemaDesatualizado(sArquivoFTP, dataArquivoFTP) Then
                             lstArquivosDownload.Items.Add(novoArquivoFTP)
                         End If
@@ -890,7 +890,7 @@ Public Class mainForm
                 Exit Sub
             End If
             Dim strDirSistema As String = ""
-            strDirSistema = DirSistema & "" & IIf(DirSistema.EndsWith("\"), "", "\")
+            strDirSistema = DirSistema & IIf(DirSistema.EndsWith("\"), "", "\")
             If System.IO.Directory.Exists(strDirSistema & "Bin_") Then
                 ErroAtualizacaoAnterior = True
                 My.Computer.FileSystem.RenameDirectory(strDirSistema & "Bin_", "Bin")
