@@ -104,8 +104,7 @@ Public Class mainForm
                             p = UnRar(arquivo.ToUpper.Replace("HUMDBINI.RAR", "").Replace("\BD", ""), arquivo)
                             Application.DoEvents()
                             Do While p.HasExited = False
-                                Dim P2 As Process
-                                P2 = Process.GetProcessById(p.Id)
+                                Process.GetProcessById(p.Id)
                                 Application.DoEvents()
                             Loop
                             If System.IO.File.Exists(arquivo.Replace("HumDBIni.rar", "HumDBIni77.mdb")) Then
