@@ -660,7 +660,7 @@ Public Class mainForm
 
                 'read the next 4 KB
                 Dim readBuffer(4095) As Byte
-                Dim currentReadLength As Object = response.GetResponseStream.Read(readBuffer, 0, 4096)
+                Dim currentReadLength As Object = response.GetResponseStream.Read(readBuffer, 0, readBuffer.Length)
 
                 'increment total
                 If IsNothing(total) Then
@@ -685,7 +685,7 @@ Public Class mainForm
                 sw.Stop()
                 index += 1 'increment index
                 If index >= 5 Then
-                    speed = (4096 * 5) / (sw.ElapsedMilliseconds / 1000)
+                    speed = (readBuffer.Length * 5) / (sw.ElapsedMilliseconds / 1000)
                     sw.Reset() 'reset the stopwatch for recalculation
                     index = 0 'reset the index so it stays in sync with the stopwatch
                 End If
