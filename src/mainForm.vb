@@ -1082,18 +1082,18 @@ Public Class mainForm
 
 #Region "UnRar"
     Private Function UnRar(ByVal destino As String, ByVal caminhoOrigem As String) As Diagnostics.Process
-        Dim fileBuscadorRar As String = destino & "BD\Rar.exe"
+        Dim caminhoRar As String = destino & "BD\Rar.exe"
         Dim prms As String = " X " & """" & caminhoOrigem & """" & " " & """" & destino & """"
         Dim psi As ProcessStartInfo = New ProcessStartInfo()
 
         psi.UseShellExecute = True
-        psi.FileName = fileBuscadorRar
+        psi.FileName = caminhoRar
         psi.Arguments = prms
         psi.WorkingDirectory = destino
-        Dim ProcessaZip As Process = New Diagnostics.Process()
-        ProcessaZip.StartInfo = psi
-        ProcessaZip.Start()
-        Return ProcessaZip
+        Dim processoRar As Process = New Diagnostics.Process()
+        processoRar.StartInfo = psi
+        processoRar.Start()
+        Return processoRar
 
     End Function
 #End Region
