@@ -75,18 +75,18 @@ Public Class mainForm
 
 #Region "Rotinas Locais"
     Function fAtualizaSistema() As Boolean
-        Dim strDirSistema As String = ""
+        Dim strDirSistemaTemp As String = ""
         Dim pArquivo As String = ""
         Dim arqColl As New Collection
         Try
             lblMensagem.Text = "Atualizando o sistema..."
-            strDirSistema = DirSistemaTemp & IIf(DirSistemaTemp.EndsWith("\"), "", "\")
+            strDirSistemaTemp = DirSistemaTemp & IIf(DirSistemaTemp.EndsWith("\"), "", "\")
 
-            arqColl.Add(strDirSistema & "Bin\")
-            arqColl.Add(strDirSistema & "Help\")
-            arqColl.Add(strDirSistema & "Relats\")
-            arqColl.Add(strDirSistema & "BD\")
-            arqColl.Add(strDirSistema & "Docs\")
+            arqColl.Add(strDirSistemaTemp & "Bin\")
+            arqColl.Add(strDirSistemaTemp & "Help\")
+            arqColl.Add(strDirSistemaTemp & "Relats\")
+            arqColl.Add(strDirSistemaTemp & "BD\")
+            arqColl.Add(strDirSistemaTemp & "Docs\")
 
             For Each dirAtual As String In arqColl
                 For Each arquivo As String In Directory.GetFiles(dirAtual)
@@ -585,10 +585,10 @@ Public Class mainForm
 
     Private Function fArquivoSistemaDesatualizado(ByVal sArquivoFTP As String, ByVal pDataArquivoFTP As Date) As Boolean
         Try
-            Dim strDirSistema As String = (DirSistema & IIf(Not DirSistema.EndsWith("\"), "\", "") & sArquivoFTP).Replace("/", "\").Replace("\\", "\").Replace("//", "/")
+            Dim strArquivoSistema As String = (DirSistema & IIf(Not DirSistema.EndsWith("\"), "\", "") & sArquivoFTP).Replace("/", "\").Replace("\\", "\").Replace("//", "/")
             Dim DataHoraArquivoSistema As Date = Nothing
-            If System.IO.File.Exists(strDirSistema) Then
-                DataHoraArquivoSistema = String.Format("{0:dd/MM/yyyy HH:mm}", System.IO.File.GetLastWriteTime(strDirSistema))
+            If System.IO.File.Exists(strArquivoSistema) Then
+                DataHoraArquivoSistema = String.Format("{0:dd/MM/yyyy HH:mm}", System.IO.File.GetLastWriteTime(strArquivoSistema))
 
                 If DataHoraArquivoSistema.CompareTo(pDataArquivoFTP) = -1 Then
                     Return True
@@ -610,15 +610,15 @@ Public Class mainForm
         Try
 
             '/**** EXECUTA O DOWNLOAD POR BACKGROUND ***/
-            Dim strDirSistema As String = (DirSistemaTemp & IIf(Not DirSistemaTemp.EndsWith("\"), "\", "") & sArquivoFTP).Replace("/", "\").Replace("\\", "\")
+            Dim strArquivoTemp As String = (DirSistemaTemp & IIf(Not DirSistemaTemp.EndsWith("\"), "\", "") & sArquivoFTP).Replace("/", "\").Replace("\\", "\")
             Dim remoteFile As String = "/" & sArquivoFTP
             Dim enderecoFtp As String = host & remoteFile.Replace("//", "/")
-            whereToSave = strDirSistema
+            whereToSave = strArquivoTemp
             Dim fileLength As Long = GetSizeFile(enderecoFtp)
             Dim request As FtpWebRequest
             Try
-                While System.IO.File.Exists(strDirSistema)
-                    System.IO.File.Delete(strDirSistema)
+                While System.IO.File.Exists(strArquivoTemp)
+                    System.IO.File.Delete(strArquivoTemp)
                 End While
             Catch ex As Exception
             End Try
