@@ -729,7 +729,7 @@ Public Class mainForm
 
 #End Region
 
-#Region "Background - Download Funciona bem"
+#Region "Background - Download"
     Private Sub BackgroundWorker1_DoWork _
                    (ByVal sender As System.Object, _
                     ByVal e As System.ComponentModel.DoWorkEventArgs) _
